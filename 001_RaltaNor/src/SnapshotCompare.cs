@@ -232,6 +232,26 @@ namespace RaltaNor
             private ComparisonResultComparer()
             {
             }
+
+            /// <summary>
+            /// Orders by type, then by name; null sorts before any result and two nulls are equal.
+            /// </summary>
+            public int Compare(ComparisonResult x, ComparisonResult y)
+            {
+                int result;
+
+                if (x != null && y != null)
+                {
+                    result = (int)x.Type - (int)y.Type;
+
+                    if (result == 0)
+                        result = System.Collections.Comparer.Default.Compare(x.Name, y.Name);
+                }
+                else
+                    result = System.Collections.Comparer.Default.Compare(x, y);
+
+                return result;
+            }
         }
 
         /// <summary>
@@ -301,9 +321,9 @@ namespace RaltaNor
                 get { return mOptions; }
                 set
                 {
-                    // Any bit outside SnapshotFlagsEnum.All is rejected, so Options only ever
+                    // Any bit outside SnapshotFlagsEnum.AllObjects is rejected, so Options only ever
                     // holds known flags.
-                    if ((value & ~SnapshotFlagsEnum.All) != 0)
+                    if ((value & ~SnapshotFlagsEnum.AllObjects) != 0)
                         throw new ArgumentException();
 
                     mOptions = value;
@@ -337,10 +357,10 @@ namespace RaltaNor
             /// By default all four object kinds are compared.
             /// </summary>
             public SnapshotComparer(DataSet leftSnapshot, DataSet rightSnapshot)
-                : this(leftSnapshot, rightSnapshot, SnapshotFlagsEnum.SQLFiles |
-                                                    SnapshotFlagsEnum.ASPXFiles |
-                                                    SnapshotFlagsEnum.SQLObjects |
-                                                    SnapshotFlagsEnum.XmlDocFiles)
+                : this(leftSnapshot, rightSnapshot, SnapshotFlagsEnum.Tables |
+                                                    SnapshotFlagsEnum.Views |
+                                                    SnapshotFlagsEnum.Procedures |
+                                                    SnapshotFlagsEnum.Functions)
             {
             }
 
@@ -366,10 +386,10 @@ namespace RaltaNor
             }
 
             public SnapshotComparer(List<SnapshotObject> leftSnapshot, List<SnapshotObject> rightSnapshot)
-                : this(leftSnapshot, rightSnapshot, SnapshotFlagsEnum.SQLFiles |
-                                                    SnapshotFlagsEnum.ASPXFiles |
-                                                    SnapshotFlagsEnum.SQLObjects |
-                                                    SnapshotFlagsEnum.XmlDocFiles)
+                : this(leftSnapshot, rightSnapshot, SnapshotFlagsEnum.Tables |
+                                                    SnapshotFlagsEnum.Views |
+                                                    SnapshotFlagsEnum.Procedures |
+                                                    SnapshotFlagsEnum.Functions)
             {
             }
 
@@ -608,20 +628,20 @@ namespace RaltaNor
 
                 switch (item.Type)
                 {
-                    case ObjectTypeEnum.SqlSource:
-                        requiredOption = SnapshotFlagsEnum.SQLFiles;
+                    case ObjectTypeEnum.Table:
+                        requiredOption = SnapshotFlagsEnum.Tables;
                         break;
 
-                    case ObjectTypeEnum.XmlDocFile:
-                        requiredOption = SnapshotFlagsEnum.XmlDocFiles;
+                    case ObjectTypeEnum.View:
+                        requiredOption = SnapshotFlagsEnum.Views;
                         break;
 
-                    case ObjectTypeEnum.AspxFile:
-                        requiredOption = SnapshotFlagsEnum.ASPXFiles;
+                    case ObjectTypeEnum.Procedure:
+                        requiredOption = SnapshotFlagsEnum.Procedures;
                         break;
 
-                    case ObjectTypeEnum.DatabaseObject:
-                        requiredOption = SnapshotFlagsEnum.SQLObjects;
+                    case ObjectTypeEnum.Function:
+                        requiredOption = SnapshotFlagsEnum.Functions;
                         break;
                 }
 

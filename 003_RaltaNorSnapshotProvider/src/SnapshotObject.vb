@@ -26,6 +26,20 @@ Public Class SnapshotObject
         mQualifier = qualifier
     End Sub
 
+    ' Reads back a row written by CopyTo(DataTable). A row read from a saved file holds strings
+    ' and lacks a column whose values were all Nothing; DBNull and a missing column give Nothing.
+    Friend Sub New(ByVal row As DataRow, ByVal type As ObjectTypeEnum)
+        Dim uniqueId As String = ReadValue(row, "UniqueId")
+        If uniqueId IsNot Nothing Then
+            mUniqueId = New Guid(uniqueId)
+        End If
+        mQualifier = ReadValue(row, "Qualifier")
+        mOwner = ReadValue(row, "Owner")
+        mName = ReadValue(row, "Name")
+        mDefinition = ReadValue(row, "Definition")
+        Me.Type = type
+    End Sub
+
     ' Public members
     ' The definition of the object
     Public Property Definition() As String
@@ -104,6 +118,14 @@ Public Class SnapshotObject
         table.Columns.Add("Name", GetType(String))
         table.Columns.Add("Definition", GetType(String))
         Return table
+    End Function
+
+
+    Private Shared Function ReadValue(ByVal row As DataRow, ByVal column As String) As String
+        If row.Table.Columns.Contains(column) AndAlso Not row.IsNull(column) Then
+            Return row(column).ToString()
+        End If
+        Return Nothing
     End Function
 
 
