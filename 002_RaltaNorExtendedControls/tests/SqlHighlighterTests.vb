@@ -1,0 +1,29 @@
+Public Class SqlHighlighterTests
+
+    Private Shared Function ColorAt(ByVal box As ExtendedRichTextBox, ByVal text As String) As Color
+        box.Select(box.Text.IndexOf(text), text.Length)
+        Return box.SelectionColor
+    End Function
+
+    <Fact>
+    Public Sub HighlightColorsEachKindOfToken()
+        Using box As New ExtendedRichTextBox()
+            box.Text = "SELECT CAST(x AS int) FROM tint -- note" & vbLf & "print 'hi'"
+            Dim highlighter As New SqlHighlighter()
+            highlighter.KeywordsColor = Color.Purple
+
+            highlighter.Highlight(box)
+
+            Assert.Equal(0, box.SelectionStart)
+            Assert.Equal(Color.Purple, ColorAt(box, "SELECT"))
+            Assert.Equal(Color.Blue, ColorAt(box, "int"))
+            Assert.Equal(Color.Fuchsia, ColorAt(box, "CAST"))
+            Assert.Equal(Color.Gray, ColorAt(box, "("))
+            Assert.Equal(Color.Green, ColorAt(box, "-- note"))
+            Assert.Equal(Color.Red, ColorAt(box, "'hi'"))
+            Assert.Equal(box.ForeColor, ColorAt(box, "tint"))
+            Assert.Throws(Of ArgumentNullException)(Sub() highlighter.Highlight(Nothing))
+        End Using
+    End Sub
+
+End Class
