@@ -52,8 +52,8 @@ static class Program
         }
     }
 
-    // Pumps the posted reports until the completion report has run; returns its error.
-    static Exception Run(Action<Action<AsyncCompletedEventArgs>> start)
+    // Pumps the posted reports until the completion report has run; throws its error.
+    static void Run(Action<Action<AsyncCompletedEventArgs>> start)
     {
         QueueContext context = new QueueContext();
         SynchronizationContext.SetSynchronizationContext(context);
@@ -61,7 +61,8 @@ static class Program
         start(e => outcome = e);
         while (outcome == null)
             context.Queue.Take()();
-        return outcome.Error;
+        if (outcome.Error != null)
+            throw outcome.Error;
     }
 
     static int Snapshot(string connectionString, string file, IEnumerable<string> names)
@@ -77,13 +78,11 @@ static class Program
 
         SnapshotMaker maker = new SnapshotMaker(connectionString);
         maker.ProgressChanged += (sender, e) => Console.WriteLine("{0,3}% {1}", e.ProgressPercentage, e.UserState);
-        Exception error = Run(done =>
+        Run(done =>
         {
             maker.CreationCompleted += (sender, e) => done(e);
             maker.CreateAsync(objects);
         });
-        if (error != null)
-            throw error;
 
         foreach (SnapshotObject item in maker.Result)
             Console.WriteLine("{0} {1}", item.Type, item);
@@ -96,13 +95,11 @@ static class Program
     {
         SnapshotComparer comparer = new SnapshotComparer(new SnapshotReader(leftFile).Snapshot, new SnapshotReader(rightFile).Snapshot);
         comparer.ProgressChanged += (sender, e) => Console.WriteLine("{0,3}% {1}", e.ProgressPercentage, e.UserState);
-        Exception error = Run(done =>
+        Run(done =>
         {
             comparer.ComparisonCompleted += (sender, e) => done(e);
             comparer.CompareAsync();
         });
-        if (error != null)
-            throw error;
 
         foreach (ComparisonResult result in comparer.Result)
             Console.WriteLine("{0} {1} {2}", result.Result, result.Type, result.Name);
