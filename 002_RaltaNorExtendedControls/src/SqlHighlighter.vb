@@ -29,7 +29,7 @@ Public Class SqlHighlighter
 
     Private Sub HighlightComments(ByVal textBox As ExtendedRichTextBox)
         ' Comments: /*  */ and --
-        HighlightPattern(textBox, CommentsColor, "(\/\*(\s*|.*?)*\*\/)|(--.*)")
+        HighlightPattern(textBox, CommentsColor, "(\/\*[\s\S]*?\*\/)|(--.*)")
     End Sub
 
 

@@ -26,4 +26,23 @@ Public Class SqlHighlighterTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub HighlightColorsBlockCommentsAndPassesOverAnUnclosedOne()
+        Dim colors As Color() = Nothing
+        ' A background thread, so that a highlight that never ends fails the test instead of hanging it.
+        Dim worker As New Threading.Thread(
+            Sub()
+                Using box As New ExtendedRichTextBox()
+                    box.Text = "/* one" & vbLf & "two */ SELECT 1 /* unclosed comment that runs on to the end of a longer line"
+                    Call New SqlHighlighter().Highlight(box)
+                    colors = {ColorAt(box, "/* one"), ColorAt(box, "two */"), ColorAt(box, "SELECT"), ColorAt(box, "unclosed"), box.ForeColor}
+                End Using
+            End Sub)
+        worker.IsBackground = True
+        worker.Start()
+
+        Assert.True(worker.Join(30000))
+        Assert.Equal({Color.Green, Color.Green, Color.Blue, colors(4)}, colors.Take(4))
+    End Sub
+
 End Class

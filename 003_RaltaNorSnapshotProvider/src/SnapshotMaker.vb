@@ -126,7 +126,7 @@ Public Class SnapshotMaker
                         Return Nothing
                     End If
                     sb.Append("    FOREIGN KEY ")
-                    sb.AppendFormat("([{0}])", CStr(source("constraint_keys")))
+                    sb.AppendFormat("([{0}])", Regex.Replace(CStr(source("constraint_keys")), "\s*,\s*", "], ["))
                     sb.Append(" REFERENCES ")
                     sb.Append(reference)
                     If source.Table.Columns.Contains("delete_action") AndAlso String.Compare(CStr(source("delete_action")), "Cascade", True) = 0 Then
@@ -147,7 +147,7 @@ Public Class SnapshotMaker
                     Else
                         sb.Append("NONCLUSTERED ")
                     End If
-                    sb.AppendFormat("([{0}])", CStr(source("constraint_keys")))
+                    sb.AppendFormat("([{0}])", Regex.Replace(CStr(source("constraint_keys")), "\s*,\s*", "], ["))
                 ElseIf [cType].StartsWith("UNIQUE", StringComparison.InvariantCultureIgnoreCase) Then
                     sb.Append("    UNIQUE ")
                     If [cType].IndexOf(" (clustered)", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
@@ -155,7 +155,7 @@ Public Class SnapshotMaker
                     Else
                         sb.Append("NONCLUSTERED ")
                     End If
-                    sb.AppendFormat("([{0}])", CStr(source("constraint_keys")))
+                    sb.AppendFormat("([{0}])", Regex.Replace(CStr(source("constraint_keys")), "\s*,\s*", "], ["))
                 End If
                 Return sb.ToString()
             End If
@@ -178,7 +178,7 @@ Public Class SnapshotMaker
                 For i As Integer = 0 To source.Tables(ci).Rows.Count - 1
                     Dim constraintDef As String = GetConstraintDefinition(source.Tables(ci).Rows(i), i, tableName)
                     If Not String.IsNullOrEmpty(constraintDef) Then
-                        If i > 0 Then
+                        If sb.Length > 0 Then
                             sb.Append(",")
                         End If
                         sb.Append(vbNewLine)
@@ -201,7 +201,7 @@ Public Class SnapshotMaker
                 sb.AppendFormat("[{0}].[{1}]", match.Groups("owner").Value, match.Groups("table").Value)
                 sb.Append(" (")
                 For i As Integer = 0 To match.Groups("columns").Captures.Count - 1
-                    Dim col As String = match.Groups("columns").Captures(i).Value
+                    Dim col As String = match.Groups("columns").Captures(i).Value.Trim()
                     If i > 0 Then
                         sb.Append(", ")
                     End If
@@ -351,10 +351,19 @@ Public Class SnapshotMaker
             Select Case dbType.ToLower()
                 Case "decimal", "numeric"
                     ' Precision and scale become a pair. For example, Prec 18 and Scale 2 give
-                    ' " (18, 2)". Types not listed get no length at all.
+                    ' " (18, 2)". Types not listed, real among them, get no length at all.
                     sb.AppendFormat(" ({0}, {1})", source("Prec"), source("Scale"))
-                Case "float", "real", "char", "varchar", "nchar", "nvarchar", "binary", "varbinary"
-                    sb.AppendFormat(" ({0})", source("Length"))
+                Case "float"
+                    sb.AppendFormat(" ({0})", source("Prec"))
+                Case "char", "varchar", "nchar", "nvarchar", "binary", "varbinary"
+                    ' Length counts bytes, two to a Unicode character, and -1 stands for max.
+                    ' For example, nvarchar Length 100 gives " (50)".
+                    Dim length As Integer = CInt(source("Length"))
+                    If length = -1 Then
+                        sb.Append(" (max)")
+                    Else
+                        sb.AppendFormat(" ({0})", If(dbType.ToLower().StartsWith("n"), length \ 2, length))
+                    End If
             End Select
             Return sb.ToString()
         End Function ' GetColumnLength

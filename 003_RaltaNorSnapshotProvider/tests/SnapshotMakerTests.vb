@@ -44,6 +44,26 @@ Public Class SnapshotMakerTests
     End Sub
 
     <Fact>
+    Public Sub CreateWritesEachKeyColumnAndCharacterLengths()
+        Dim maker As New SnapshotMaker(ConnectionString)
+        maker.Create(Objects("OrderLine"))
+        Assert.Equal(
+            "CREATE TABLE [dbo].[OrderLine]" & vbCrLf & "(" & vbCrLf &
+            "    [OrderId] [int] NOT NULL," & vbCrLf &
+            "    [Name] [nvarchar] (50) NOT NULL," & vbCrLf &
+            "    [Code] [nchar] (5) NOT NULL," & vbCrLf &
+            "    [Weight] [float] (53) NULL," & vbCrLf &
+            "    [Ratio] [real] NULL," & vbCrLf &
+            "    [Notes] [nvarchar] (max) NULL" & vbCrLf &
+            ") ON [PRIMARY]" & vbCrLf & vbCrLf &
+            "ALTER TABLE [dbo].[OrderLine] ADD" & vbCrLf & vbCrLf &
+            "CONSTRAINT [FK_OrderLine_Shipment]" & vbCrLf & "    FOREIGN KEY ([OrderId], [Code]) REFERENCES [dbo].[Shipment] ([OrderId], [Code])," & vbCrLf & vbCrLf &
+            "CONSTRAINT [PK_OrderLine]" & vbCrLf & "    PRIMARY KEY CLUSTERED ([OrderId], [Name])," & vbCrLf & vbCrLf &
+            "CONSTRAINT [UQ_OrderLine_Code]" & vbCrLf & "    UNIQUE NONCLUSTERED ([Code], [Weight])",
+            maker.Result(0).Definition)
+    End Sub
+
+    <Fact>
     Public Sub CreateKeepsTheKindsThatOptionsIncludeAndFailsOnAMissingObject()
         Dim maker As New SnapshotMaker(ConnectionString, SnapshotFlagsEnum.Views Or SnapshotFlagsEnum.Procedures)
         maker.Create(Objects("Order", "OrderSummary", "GetOrders"))
