@@ -7,16 +7,12 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.IO.Compression
 
-' # Snapshot maker
-
 ''' <summary>
 ''' Creates <see cref="SnapshotObject"></see> instances which represent the definitions of selected database objects.
 ''' </summary>
 ''' <remarks><see cref="SnapshotMaker"></see> creates a <see cref="DataSet"></see> with all information needed to reconstruct the definitions. 
 ''' This dataset contains helping information such as the version and the database name.</remarks>
 Public Class SnapshotMaker
-
-    ' ## Creation state
 
     Private Class CreationState
         Inherits OperationState
@@ -34,21 +30,19 @@ Public Class SnapshotMaker
 
     End Class ' CreationState
 
-#Region "  ## Creation helper  "
-
-    ' ## Creation helper
+#Region " Creation helper "
 
     Private NotInheritable Class CreationHelper
         Implements IDisposable
 
-        ' @@ Private members
+        ' Private members
 
         Private mConnectionString As String
         Private mHelpResult As DataSet
         Private mHelpTextResult As DataTable
         Private mSnapshotObject As SnapshotObject
 
-        ' @@ Class methods
+        ' Class methods
 
         Private Function GetHelpResult() As DataSet
             ' The sp_help result is fetched once and cached. UpdateObjectType and
@@ -468,7 +462,7 @@ Public Class SnapshotMaker
             End If
         End Sub ' UpdateObjectType
 
-        ' @@ Public properties
+        ' Public properties
 
         Public ReadOnly Property ConnectionString() As String
             Get
@@ -481,7 +475,7 @@ Public Class SnapshotMaker
             End Get
         End Property ' SnapshotObject
 
-        ' @@ Public constructor
+        ' Public constructor
 
         Public Sub New(ByVal connectionString As String, ByVal snapshotObject As SnapshotObject)
             If connectionString Is Nothing Then
@@ -494,7 +488,7 @@ Public Class SnapshotMaker
             Me.mSnapshotObject = snapshotObject
         End Sub ' New
 
-        ' @@ Public methods
+        ' Public methods
 
         Public Sub Dispose() Implements IDisposable.Dispose
             ' Releases the cached results. Each helper serves a single object, so nothing is
@@ -520,12 +514,12 @@ Public Class SnapshotMaker
 
 #End Region
 
-    ' ## Public events
+    ' Public events
 
     Public Event CreationCompleted(ByVal sender As Object, ByVal e As AsyncCompletedEventArgs)
     Public Event ProgressChanged(ByVal sender As Object, ByVal e As ProgressChangedEventArgs)
 
-    ' ## Private members
+    ' Private members
 
     Private mConnectionString As String
     Private mDatabase As String
@@ -536,7 +530,7 @@ Public Class SnapshotMaker
     Private mSnapshot As DataSet
     Private mStopping As Boolean
 
-    ' ## Private properties
+    ' Private properties
 
     Private ReadOnly Property IsStopping() As Boolean
         Get
@@ -544,7 +538,7 @@ Public Class SnapshotMaker
         End Get
     End Property ' IsStopping
 
-    ' ## Class methods
+    ' Class methods
 
     Private Shared Function ComputeStepValue(ByVal source As List(Of SnapshotObject)) As Double
         ' Each object adds an equal share of 100. For example, 3 objects give 33.33 each, and
@@ -649,7 +643,7 @@ Public Class SnapshotMaker
         Me.OnProgressChanged(CType(param, ProgressChangedEventArgs))
     End Sub ' ReportProgress
 
-    ' ## Protected methods
+    ' Protected methods
 
     Protected Overridable Sub OnCreationCompleted(ByVal e As AsyncCompletedEventArgs)
         RaiseEvent CreationCompleted(Me, e)
@@ -658,7 +652,7 @@ Public Class SnapshotMaker
         RaiseEvent ProgressChanged(Me, e)
     End Sub ' OnProgressChanged
 
-    ' ## Public methods
+    ' Public methods
 
     ''' <summary>
     ''' Cancels the current asynchronous creation.
@@ -741,7 +735,7 @@ Public Class SnapshotMaker
         End Using
     End Sub
 
-    ' ## Public properties
+    ' Public properties
 
     Public ReadOnly Property ConnectionString() As String
         Get
@@ -804,7 +798,7 @@ Public Class SnapshotMaker
         End Get
     End Property
 
-    ' ## Public constructors
+    ' Public constructors
 
     Public Sub New(ByVal connectionString As String)
         If connectionString Is Nothing Then
