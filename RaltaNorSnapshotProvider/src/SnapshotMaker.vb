@@ -93,25 +93,25 @@ Public Class SnapshotMaker
                 Dim sb As New StringBuilder()
                 sb.AppendFormat("CONSTRAINT [{0}]", name)
                 sb.Append(vbNewLine)
-                Dim [cType] As String = CStr(source("constraint_type")) & ""
-                If [cType].StartsWith("CHECK ", StringComparison.InvariantCultureIgnoreCase) Then
+                Dim constraintType As String = CStr(source("constraint_type")) & ""
+                If constraintType.StartsWith("CHECK ", StringComparison.InvariantCultureIgnoreCase) Then
                     sb.Append("    CHECK ")
                     If String.Compare(CStr(source("status_for_replication")), "Not_For_Replication", True) = 0 Then
                         sb.Append("NOT FOR REPLICATION ")
                     End If
                     sb.Append(source("constraint_keys"))
-                ElseIf [cType].StartsWith("DEFAULT ", StringComparison.InvariantCultureIgnoreCase) Then
+                ElseIf constraintType.StartsWith("DEFAULT ", StringComparison.InvariantCultureIgnoreCase) Then
                     ' Only the column name comes from the type text. For example, "DEFAULT on
                     ' column Qty" with keys "((0))" becomes "DEFAULT ((0)) FOR [Qty]". Any
                     ' other form drops the constraint.
-                    Dim match As Match = Regex.Match([cType], "^DEFAULT on column (?<column>(.*))$", RegexOptions.IgnoreCase Or RegexOptions.CultureInvariant)
+                    Dim match As Match = Regex.Match(constraintType, "^DEFAULT on column (?<column>(.*))$", RegexOptions.IgnoreCase Or RegexOptions.CultureInvariant)
                     If Not match.Success Then
                         Return Nothing
                     End If
                     sb.Append("    DEFAULT ")
                     sb.Append(source("constraint_keys"))
                     sb.AppendFormat(" FOR [{0}]", match.Groups("column").Value)
-                ElseIf [cType].StartsWith("FOREIGN KEY", StringComparison.InvariantCultureIgnoreCase) Then
+                ElseIf constraintType.StartsWith("FOREIGN KEY", StringComparison.InvariantCultureIgnoreCase) Then
                     ' A foreign key's target is not on its own row. It is read from the row
                     ' that follows it in the same table, which must hold the "REFERENCES ..."
                     ' text. When that text does not parse, the whole constraint is left out.
@@ -132,19 +132,19 @@ Public Class SnapshotMaker
                     If String.Compare(CStr(source("status_for_replication")), "Not_For_Replication", True) = 0 Then
                         sb.Append(" NOT FOR REPLICATION")
                     End If
-                ElseIf [cType].StartsWith("PRIMARY KEY", StringComparison.InvariantCultureIgnoreCase) Then
+                ElseIf constraintType.StartsWith("PRIMARY KEY", StringComparison.InvariantCultureIgnoreCase) Then
                     sb.Append("    PRIMARY KEY ")
                     ' Only " (clustered)" gives CLUSTERED. Any other text, including a missing
                     ' marker, gives NONCLUSTERED.
-                    If [cType].IndexOf(" (clustered)", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
+                    If constraintType.IndexOf(" (clustered)", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
                         sb.Append("CLUSTERED ")
                     Else
                         sb.Append("NONCLUSTERED ")
                     End If
                     sb.AppendFormat("([{0}])", Regex.Replace(CStr(source("constraint_keys")), "\s*,\s*", "], ["))
-                ElseIf [cType].StartsWith("UNIQUE", StringComparison.InvariantCultureIgnoreCase) Then
+                ElseIf constraintType.StartsWith("UNIQUE", StringComparison.InvariantCultureIgnoreCase) Then
                     sb.Append("    UNIQUE ")
-                    If [cType].IndexOf(" (clustered)", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
+                    If constraintType.IndexOf(" (clustered)", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
                         sb.Append("CLUSTERED ")
                     Else
                         sb.Append("NONCLUSTERED ")
@@ -765,7 +765,7 @@ Public Class SnapshotMaker
         Set(ByVal value As SnapshotFlagsEnum)
             ' Only the four low flag bits are allowed, so the valid range is 0 to 15. For
             ' example, 16 and -1 are both rejected.
-            If CInt(value) < 0 OrElse CInt(value) >> 4 <> 0 Then
+            If (value And Not SnapshotFlagsEnum.AllObjects) <> 0 Then
                 Throw New ArgumentException()
             End If
             Me.mOptions = value
