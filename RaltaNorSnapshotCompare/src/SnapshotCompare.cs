@@ -225,7 +225,7 @@ namespace RaltaNor
             }
         }
 
-        public partial class ComparisonResultComparer : IComparer<ComparisonResult>
+        public class ComparisonResultComparer : IComparer<ComparisonResult>
         {
             public static readonly ComparisonResultComparer Default = new ComparisonResultComparer();
 
@@ -753,10 +753,9 @@ namespace RaltaNor
                 //
                 foreach (ComparedObject comparedObject in right_side)
                 {
-                    rs_item = comparedObject;
                     // Coupling is checked first, so right objects that were already paired are not
                     // reported twice.
-                    if ((rs_item.CoupledObject == null) && IsIncluded(rs_item))
+                    if ((comparedObject.CoupledObject == null) && IsIncluded(comparedObject))
                     {
                         res = new ComparisonResult(null, comparedObject);
                         result.Add(res);
